@@ -52,10 +52,9 @@ Public Class GoogleConnectorTests
         Dim twice As New EventEntry("Twice", "")
         twice.Times.Add(New [When](Od.AddDays(1), Od.AddDays(1).AddHours(1)))
         twice.Times.Add(New [When](Od.AddDays(2), Od.AddDays(2).AddHours(1)))
-        For Each e In {canceled, untitled, twice}
-            If e IsNot twice Then e.Times.Add(New [When](Od.AddDays(3), Od.AddDays(3).AddHours(1)))
-            feed.Entries.Add(e)
-        Next
+        canceled.Times.Add(New [When](Od.AddDays(3), Od.AddDays(3).AddHours(1)))
+        untitled.Times.Add(New [When](Od.AddDays(3), Od.AddDays(3).AddHours(1)))
+        feed.Entries.AddRange({canceled, untitled, twice})
         feed.Publish()
         Using c As New GoogleConnector("rules", "pw", Od, Doo)
             Dim row = Assert.Single(c.Planer.Select())
