@@ -12,8 +12,8 @@ Public Class GoogleConnector
     Private _JePlaner As Boolean
     Private _DatumOd As Date
     Private _DatumDo As Date
-    Private _CalendarUri As String = "http://www.google.com/calendar/feeds/default/private/full"
-    Private _ContactsUri As String = "http://www.google.com/m8/feeds/"
+    Private _CalendarUri As String = "https://www.google.com/calendar/feeds/default/private/full"
+    Private _ContactsUri As String = "https://www.google.com/m8/feeds/"
     Private _UserName As String = String.Empty
     Private _Password As String = String.Empty
 
@@ -84,6 +84,7 @@ Public Class GoogleConnector
             mCalendarService.setUserCredentials(_UserName, _Password)
             mQuery.StartDate = _DatumOd
             mQuery.EndDate = _DatumDo
+            mQuery.NumberToRetrieve = Integer.MaxValue
             Dim mFeed As EventFeed = mCalendarService.Query(mQuery)
             If Not mFeed Is Nothing Then
                 If mFeed.Entries.Count > 0 Then
@@ -108,10 +109,9 @@ Public Class GoogleConnector
                             Next
                         End If
                     Next
-                    ' Set only when the feed returned at least one entry, so an empty period
-                    ' leaves Alive False even after a successful sign-in.
-                    imaGoogle = True
                 End If
+                ' Set once the query succeeds, even for an empty period.
+                imaGoogle = True
             End If
         Catch ex As Exception
             ' Any failure leaves Alive False, and Planer keeps whatever rows were added before it.

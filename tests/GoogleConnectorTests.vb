@@ -17,6 +17,7 @@ Public Class GoogleConnectorTests
     <Fact>
     Public Sub LoadsTheRowsAddedInThePeriod()
         Using c As New GoogleConnector("load", "pw", Od, Doo)
+            Assert.True(c.Alive)
             Assert.True(c.DodajRedove(Redovi({"A", "2026-03-03 09:00", "2026-03-03 10:00"},
                 {"B", "2026-03-05 12:00", "2026-03-05 13:00"}, {"C", "2026-03-01 09:00", "2026-03-01 10:00"})))
         End Using
@@ -27,6 +28,12 @@ Public Class GoogleConnectorTests
             Assert.Equal(New Date(2026, 3, 3, 9, 0, 0), rows(0)("DatumOd"))
             Assert.Equal(New Date(2026, 3, 5, 13, 0, 0), rows(1)("DatumDo"))
             Assert.All(rows, Sub(r) Assert.NotEmpty(r("ID").ToString()))
+        End Using
+        Using c As New GoogleConnector("page", "pw", Od, Doo)
+            Assert.True(c.DodajRedove(Redovi(Enumerable.Range(1, 26).Select(Function(i) {"E" & i, "2026-03-03 09:00", "2026-03-03 10:00"}).ToArray())))
+        End Using
+        Using c As New GoogleConnector("page", "pw", Od, Doo)
+            Assert.Equal(26, c.Planer.Rows.Count)
         End Using
     End Sub
 

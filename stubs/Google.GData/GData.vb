@@ -33,7 +33,8 @@ Namespace Calendar
             _password = password
         End Sub
 
-        ' Refuses an empty user name or password; else the user's events in the period (all without one).
+        ' Refuses an empty user name or password; else the user's events in the period (all without one),
+        ' one page of 25 unless NumberToRetrieve asks for more.
         Public Function Query(request As EventQuery) As EventFeed
             If String.IsNullOrEmpty(_user) OrElse String.IsNullOrEmpty(_password) Then
                 Throw New UnauthorizedAccessException("Sign-in refused")
@@ -42,7 +43,7 @@ Namespace Calendar
             Dim calendar = Calendars(_user)
             Dim feed As New EventFeed(calendar)
             feed.Entries.AddRange(calendar.Where(Function(e) request.EndDate = Nothing OrElse
-                e.Times.Any(Function(t) t.StartTime < request.EndDate AndAlso t.EndTime > request.StartDate)))
+                e.Times.Any(Function(t) t.StartTime < request.EndDate AndAlso t.EndTime > request.StartDate)).Take(If(request.NumberToRetrieve > 0, request.NumberToRetrieve, 25)))
             Return feed
         End Function
     End Class
@@ -50,6 +51,7 @@ Namespace Calendar
     Public Class EventQuery
         Public Property StartDate As Date
         Public Property EndDate As Date
+        Public Property NumberToRetrieve As Integer
 
         Public Sub New(uri As String)
         End Sub
