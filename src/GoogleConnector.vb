@@ -6,7 +6,7 @@ Imports Google.GData.Calendar
 Public Class GoogleConnector
     Implements IDisposable
 
-    Private _Kotakti As DataTable
+    Private _Kontakti As DataTable
     Private _Planer As DataTable
     Private imaGoogle As Boolean
     Private _JePlaner As Boolean
@@ -47,7 +47,7 @@ Public Class GoogleConnector
             .Add("Tekst", GetType(String))
         End With
 
-        _Kotakti = New DataTable("Kontakti")
+        _Kontakti = New DataTable("Kontakti")
 
     End Function
 
@@ -131,7 +131,7 @@ Public Class GoogleConnector
 
     Public Property Kontakti() As DataTable
         Get
-            Return _Kotakti
+            Return _Kontakti
         End Get
         Set(ByVal Value As DataTable)
 
@@ -154,7 +154,7 @@ Public Class GoogleConnector
         ' Prevents the tables from being disposed twice.
         If Not Me.disposedValue Then
             _Planer.Dispose()
-            _Kotakti.Dispose()
+            _Kontakti.Dispose()
         End If
         Me.disposedValue = True
     End Sub
