@@ -38,7 +38,7 @@ Public Class GoogleConnector
 
     End Sub
 
-    Private Function InicijalizirajTablice() As Byte
+    Private Sub InicijalizirajTablice()
         _Planer = New DataTable("Planer")
         With _Planer.Columns
             .Add("ID", GetType(String))
@@ -49,7 +49,7 @@ Public Class GoogleConnector
 
         _Kontakti = New DataTable("Kontakti")
 
-    End Function
+    End Sub
 
     Public Function DodajRedove(ByVal redovi() As DataRow) As Boolean
         Try
@@ -77,7 +77,7 @@ Public Class GoogleConnector
 
     End Function
 
-    Private Function Popuni() As Byte
+    Private Sub Popuni()
         Try
             Dim mCalendarService As New CalendarService("inFarkturiranje")
             Dim mQuery As New EventQuery(_CalendarUri)
@@ -117,7 +117,7 @@ Public Class GoogleConnector
             ' Any failure leaves Alive False, and Planer keeps whatever rows were added before it.
             imaGoogle = False
         End Try
-    End Function
+    End Sub
 
     Public Property Alive() As Boolean
         Get
